@@ -247,6 +247,7 @@ Partial Public Class frmTerminaisLPT
 	Sub TrataTerminais(ByVal Terminal As Integer)
 
 		Call Gflushprn(Terminal)
+		Call Gflushcom(Terminal)
 		Select Case estado(Terminal)
 			Case 0
 				Call Gclear(Terminal)
