@@ -21,16 +21,18 @@ Public Class TerminaisTestes
 		File.AppendAllText(Pasta & "/" & Terminal & ".in", Texto)
 	End Sub
 
-	Function Tela(ByVal Terminal As Integer) As String
-		Dim Nome As String = Pasta & "/" & Terminal & ".lcd"
+	Function Ler(ByVal Terminal As Integer, ByVal Extensao As String) As String
+		Dim Nome As String = Pasta & "/" & Terminal & "." & Extensao
 		If File.Exists(Nome) Then Return File.ReadAllText(Nome)
 		Return ""
 	End Function
 
+	Function Tela(ByVal Terminal As Integer) As String
+		Return Ler(Terminal, "lcd")
+	End Function
+
 	Function Serial(ByVal Terminal As Integer) As String
-		Dim Nome As String = Pasta & "/" & Terminal & ".com"
-		If File.Exists(Nome) Then Return File.ReadAllText(Nome)
-		Return ""
+		Return Ler(Terminal, "com")
 	End Function
 
 	' Lets the form's timer poll the terminals until the condition holds or the time runs out.
