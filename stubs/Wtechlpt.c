@@ -108,7 +108,7 @@ void Dll_PosCur(unsigned char Terminal, unsigned char Lin, unsigned char Col)
 
 void Dll_Display(short Terminal, const char *Dado)
 {
-	if (!pasta[0] || Terminal < 0 || Terminal >= TERMINAIS || !Dado) return;
+	if (!pasta[0] || Terminal < 0 || Terminal >= TERMINAIS) return;
 	while (*Dado) escreve(Terminal, (unsigned char)*Dado++);
 	grava_tela(Terminal);
 }
