@@ -43,6 +43,7 @@ Partial Public Class frmTerminaisLPT
 		Dim I As Integer
 		For I = 0 To 31
 			estado(I) = 0
+			waitkbd(I) = 0
 			teclado(I) = ""
 			comanda(I) = ""
 			produto(I) = ""
@@ -331,12 +332,21 @@ Partial Public Class frmTerminaisLPT
 			Case 9
 				balanca(Terminal) = balanca(Terminal) + 1
 				If (Gtrtecla(Terminal)) Then
-					quantidade(Terminal) = teclado(Terminal)
-					estado(Terminal) = 10
+					If teclado(Terminal) = "" Or _
+					teclado(Terminal) = Chr(127) Or _
+					teclado(Terminal) = Chr(27) Then
+						estado(Terminal) = 4
+						' Redraws the order line that the weighing screen cleared.
+						Call Gclear(Terminal)
+						Call Gdisplay(Terminal, "Numero da Comanda:" + comanda(Terminal))
+					Else
+						quantidade(Terminal) = teclado(Terminal)
+						estado(Terminal) = 10
+					End If
 				End If
 				' After 100 polling passes with no weight, state 8 runs again and sends the scale
 				' request again.
-				If balanca(Terminal) = 100 Then estado(Terminal) = 8
+				If balanca(Terminal) = 100 And estado(Terminal) = 9 Then estado(Terminal) = 8
 			Case 10
 				Call Gclear(Terminal)
 				Call Gdisplay(Terminal, "      >>>Resumo da Comanda " + comanda(Terminal) + "<<<<")

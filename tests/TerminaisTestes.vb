@@ -116,6 +116,8 @@ Public Class TerminaisTestes
 	Public Sub Job3_PararFechaOControladorEIniciarAbreDeNovo()
 		Dim Iniciar As Button = Controle(Abrir(), "btIniciar")
 		Assert.True(Esperar(Function() Tela(0).StartsWith("Senha:")))
+		Teclar(0, "12")
+		Assert.True(Esperar(Function() Tela(0).StartsWith("Senha:** ")))
 		Iniciar.PerformClick()
 		Assert.Equal("Iniciar", Iniciar.Text)
 		File.Delete(Pasta & "/0.lcd")
@@ -126,6 +128,11 @@ Public Class TerminaisTestes
 		Iniciar.PerformClick()
 		Assert.Equal("Parar", Iniciar.Text)
 		Assert.True(Esperar(Function() Tela(0).StartsWith("Senha:")))
+		' The password starts over: two more digits don't complete it.
+		Teclar(0, "34")
+		Assert.False(Esperar(Function() Tela(0).StartsWith("Numero da Comanda:"), 300))
+		Teclar(0, "56")
+		Assert.True(Esperar(Function() Tela(0).StartsWith("Numero da Comanda:")))
 	End Sub
 
 	<Fact>
@@ -164,7 +171,12 @@ Public Class TerminaisTestes
 		Abrir()
 		Teclar(0, "1234" & "7" & vbCr & "1" & vbCr)
 		Assert.True(Esperar(Function() Tela(0).StartsWith("Aguardando Peso...") And Serial(0) = Chr(5)))
-		Assert.True(Esperar(Function() Serial(0) = Chr(5) & Chr(5)))
+		' Esc while waiting for the weight goes back to the product.
+		Teclar(0, Chr(27))
+		Assert.True(Esperar(Function() Tela(0) = "Numero da Comanda:7" & Space(21) & vbLf & "Produto:" & Space(32) & vbLf))
+		Teclar(0, "1" & vbCr)
+		Assert.True(Esperar(Function() Tela(0).StartsWith("Aguardando Peso...") And Serial(0) = Chr(5) & Chr(5)))
+		Assert.True(Esperar(Function() Serial(0) = Chr(5) & Chr(5) & Chr(5)))
 		Teclar(0, Chr(2) & "1.250" & Chr(3))
 		Assert.True(Esperar(Function() Tela(0).Contains("Produto:1               Quantidade:1.250")))
 	End Sub
