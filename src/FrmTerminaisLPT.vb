@@ -19,7 +19,7 @@ Partial Public Class frmTerminaisLPT
 
 	Dim waitkbd(QtdTerm) As Int16
 	Dim teclado(QtdTerm) As String
-	Dim pikture(QtdTerm) As String
+	Dim picture(QtdTerm) As String
 	Dim pospic(QtdTerm) As Int16
 	Dim estado(QtdTerm) As Int16
 	Dim pprinter(QtdTerm) As String
@@ -62,11 +62,11 @@ Partial Public Class frmTerminaisLPT
 		pic = 1
 		' Finds the decimal point in the picture. Pictures without one leave the entry unchanged,
 		' and the key is dropped.
-		While Mid$(pikture(Terminal), pic, 1) <> "."
+		While Mid$(picture(Terminal), pic, 1) <> "."
 			pic = pic + 1
-			If (pic = Len(pikture(Terminal))) Then Exit Sub
+			If (pic = Len(picture(Terminal))) Then Exit Sub
 		End While
-		If pic = Len(pikture(Terminal)) Then Exit Sub
+		If pic = Len(picture(Terminal)) Then Exit Sub
 		' Right-aligns the integer part before the point. Example: picture "999.99", typed "12":
 		' pic = 4, col = 3 - 2 = 1, so the text becomes " 12" and pospic moves to 4. The code
 		' after the call in Gtrtecla then echoes the "." and moves to 5.
@@ -132,7 +132,7 @@ Partial Public Class frmTerminaisLPT
 		'Apagar
 		If (saux = Chr(8)) Then
 			If pospic(Terminal) > 1 Then
-				aux = Mid$(pikture(Terminal), pospic(Terminal) - 1, 1)
+				aux = Mid$(picture(Terminal), pospic(Terminal) - 1, 1)
 				' A separator that was echoed automatically is erased together with the character
 				' before it.
 				If aux = "/" Or aux = "." Then
@@ -149,7 +149,7 @@ Partial Public Class frmTerminaisLPT
 			waitkbd(Terminal) = 0
 			Return True
 		End If
-		aux = Mid$(pikture(Terminal), pospic(Terminal), 1)
+		aux = Mid$(picture(Terminal), pospic(Terminal), 1)
 
 		' A Chr(3) picture field collects any text until a Chr(3) arrives, dropping Chr(2). pospic
 		' never advances here, so the field ends only on Chr(3), Enter or Esc/Del.
@@ -194,8 +194,8 @@ Partial Public Class frmTerminaisLPT
 			Return False
 		End If
 
-		pos = Len(pikture(Terminal)) + 1
-		aux = Mid$(pikture(Terminal), pospic(Terminal), 1)
+		pos = Len(picture(Terminal)) + 1
+		aux = Mid$(picture(Terminal), pospic(Terminal), 1)
 		' The field completes by itself once the last picture position is filled, with no Enter
 		' needed.
 		If pos = pospic(Terminal) Then
@@ -226,7 +226,7 @@ Partial Public Class frmTerminaisLPT
 		' A new field starts only when none is pending. Coming back to state 8 after a timeout
 		' keeps the weight text already collected.
 		If waitkbd(Terminal) = 0 Then
-			pikture(Terminal) = formato
+			picture(Terminal) = formato
 			pospic(Terminal) = 1
 			teclado(Terminal) = ""
 			waitkbd(Terminal) = 1
