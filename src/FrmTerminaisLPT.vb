@@ -54,11 +54,9 @@ Partial Public Class frmTerminaisLPT
 
 	'Ajusta Formatos com casas decimais
 	Sub ajusta_ponto(ByVal Terminal As Integer)
-		Dim lin, pic, col As Int16
-		Dim aux, aux2 As String
-		lin = 0
+		Dim pic, col As Int16
+		Dim aux As String
 		aux = ""
-		lin = Len(teclado(Terminal))
 		pic = 1
 		' Finds the decimal point in the picture. Pictures without one leave the entry unchanged,
 		' and the key is dropped.
