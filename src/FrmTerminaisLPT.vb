@@ -41,7 +41,7 @@ Partial Public Class frmTerminaisLPT
 
 	Sub Ginicia()
 		Dim I As Integer
-		For I = 0 To 31
+		For I = 0 To QtdTerm - 1
 			estado(I) = 0
 			waitkbd(I) = 0
 			teclado(I) = ""
