@@ -389,7 +389,7 @@ Partial Public Class frmTerminaisLPT
 			While Not (pinpos(Terminal) = poutpos(Terminal) Or A >= 30)
 				A = A + 1
 				c = CChar(Mid$(pprinter(Terminal), poutpos(Terminal), 1))
-				If Chr(Dll_Print(Terminal, c)) <> Chr(0) Then
+				If Dll_Print(Terminal, c) <> 0 Then
 					poutpos(Terminal) = poutpos(Terminal) + 1
 				End If
 			End While
@@ -412,7 +412,7 @@ Partial Public Class frmTerminaisLPT
 			While Not (sinpos(Terminal) = soutpos(Terminal) Or A >= 30)
 				A = A + 1
 				c = CChar(Mid$(sprinter(Terminal), soutpos(Terminal), 1))
-				If Chr(Dll_Serial(Terminal, c)) <> Chr(0) Then
+				If Dll_Serial(Terminal, c) <> 0 Then
 					soutpos(Terminal) = soutpos(Terminal) + 1
 				End If
 			End While
