@@ -119,7 +119,6 @@ Partial Public Class frmTerminaisLPT
 			Else
 				While pospic(Terminal) > 1
 					Call Gdisplay(Terminal, Chr(8) + " " + Chr(8))
-					saux = Chr(8)
 					pospic(Terminal) = pospic(Terminal) - 1
 				End While
 				teclado(Terminal) = ""
@@ -185,8 +184,7 @@ Partial Public Class frmTerminaisLPT
 			If CStr(saux) >= "0" And CStr(saux) <= "9" Then
 				teclado(Terminal) = teclado(Terminal) + CStr(saux)
 				pospic(Terminal) = pospic(Terminal) + 1
-				saux = "*"
-				Call Gecho(Terminal, saux)
+				Call Gecho(Terminal, "*")
 			End If
 		Else
 			Return False
@@ -200,14 +198,12 @@ Partial Public Class frmTerminaisLPT
 			Gtrtecla = True
 			waitkbd(Terminal) = 0
 		ElseIf aux = "/" Then
-			saux = "/"
 			pospic(Terminal) = pospic(Terminal) + 1
-			Call Gecho(Terminal, saux)
+			Call Gecho(Terminal, "/")
 			Return False
 		ElseIf aux = "." Then
-			saux = "."
 			pospic(Terminal) = pospic(Terminal) + 1
-			Call Gecho(Terminal, saux)
+			Call Gecho(Terminal, ".")
 			Return False
 		Else
 			Return False
