@@ -113,7 +113,7 @@ Partial Public Class frmTerminaisLPT
 		' In a field with input, it only erases the input and the field stays open.
 		If saux = Chr(27) Or saux = Chr(127) Then
 			If pospic(Terminal) = 1 Then
-				teclado(Terminal) = CStr(saux)
+				teclado(Terminal) = saux
 				waitkbd(Terminal) = 0
 				Return True
 			Else
@@ -156,33 +156,33 @@ Partial Public Class frmTerminaisLPT
 				Return True
 			Else
 				If saux <> Chr(2) And saux <> Chr(3) Then
-					teclado(Terminal) = teclado(Terminal) + CStr(saux)
+					teclado(Terminal) = teclado(Terminal) + saux
 				End If
 			End If
 		ElseIf aux = "X" Then
-			teclado(Terminal) = teclado(Terminal) + CStr(saux)
+			teclado(Terminal) = teclado(Terminal) + saux
 			pospic(Terminal) = pospic(Terminal) + 1
 			Call Gecho(Terminal, saux)
 		ElseIf aux = "9" Then
-			If CStr(saux) >= "0" And CStr(saux) <= "9" Or _
-				CStr(saux) = "." Or CStr(saux) = "/" Then
-				If CStr(saux) = "." Then
+			If saux >= "0" And saux <= "9" Or _
+				saux = "." Or saux = "/" Then
+				If saux = "." Then
 					Call ajusta_ponto(Terminal)
 				Else
-					teclado(Terminal) = teclado(Terminal) + CStr(saux)
+					teclado(Terminal) = teclado(Terminal) + saux
 					pospic(Terminal) = pospic(Terminal) + 1
 					Call Gecho(Terminal, saux)
 				End If
 			End If
 		ElseIf aux = "A" Then
-			If CStr(saux) >= "a" And CStr(saux) <= "z" Then
-				teclado(Terminal) = teclado(Terminal) + CStr(saux)
+			If saux >= "a" And saux <= "z" Then
+				teclado(Terminal) = teclado(Terminal) + saux
 				pospic(Terminal) = pospic(Terminal) + 1
 				Call Gecho(Terminal, saux)
 			End If
 		ElseIf aux = "*" Then
-			If CStr(saux) >= "0" And CStr(saux) <= "9" Then
-				teclado(Terminal) = teclado(Terminal) + CStr(saux)
+			If saux >= "0" And saux <= "9" Then
+				teclado(Terminal) = teclado(Terminal) + saux
 				pospic(Terminal) = pospic(Terminal) + 1
 				Call Gecho(Terminal, "*")
 			End If
