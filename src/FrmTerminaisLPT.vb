@@ -104,7 +104,6 @@ Partial Public Class frmTerminaisLPT
 	Function Gtrtecla(ByVal Terminal As Integer) As Boolean
 		Dim aux As String
 		Dim saux As Char
-		Dim pos As Int16
 
 		saux = Dll_Get(Terminal)
 		' Chr(0) means no key is waiting.
@@ -190,11 +189,10 @@ Partial Public Class frmTerminaisLPT
 			Return False
 		End If
 
-		pos = Len(picture(Terminal)) + 1
 		aux = Mid$(picture(Terminal), pospic(Terminal), 1)
 		' The field completes by itself once the last picture position is filled, with no Enter
 		' needed.
-		If pos = pospic(Terminal) Then
+		If pospic(Terminal) = Len(picture(Terminal)) + 1 Then
 			Gtrtecla = True
 			waitkbd(Terminal) = 0
 		ElseIf aux = "/" Then
