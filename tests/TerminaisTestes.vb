@@ -81,7 +81,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job1_OProgramaAbreAJanela()
+	Public Sub OProgramaAbreAJanela()
 		Executar(Sub(F)
 					 Assert.IsType(Of frmTerminaisLPT)(F)
 					 Assert.Equal("TerminaisLPT VB.NET - v1.0", F.Text)
@@ -95,7 +95,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job2_IniciarAbreAComutadoraSoNaPortaQueResponde()
+	Public Sub IniciarAbreAComutadoraSoNaPortaQueResponde()
 		Form = New frmTerminaisLPT()
 		Form.Show()
 		Dim Iniciar As Button = Controle(Form, "btIniciar")
@@ -113,7 +113,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job3_PararFechaOControladorEIniciarAbreDeNovo()
+	Public Sub PararFechaOControladorEIniciarAbreDeNovo()
 		Dim Iniciar As Button = Controle(Abrir(), "btIniciar")
 		Assert.True(Esperar(Function() Tela(0).StartsWith("Senha:")))
 		Teclar(0, "12")
@@ -136,7 +136,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job4_FecharTerminaOProgramaEFechaOControlador()
+	Public Sub FecharTerminaOProgramaEFechaOControlador()
 		Executar(Sub(F)
 					 CType(Controle(F, "btIniciar"), Button).PerformClick()
 					 Assert.Equal("Parar", Controle(F, "btIniciar").Text)
@@ -148,7 +148,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job5_UmaComandaCompleta()
+	Public Sub UmaComandaCompleta()
 		Abrir()
 		Assert.True(Esperar(Function() Tela(0).StartsWith("Senha:")))
 		Teclar(0, "12")
@@ -167,7 +167,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job6_OProduto1EPesadoNaBalanca()
+	Public Sub OProduto1EPesadoNaBalanca()
 		Abrir()
 		Teclar(0, "1234" & "7" & vbCr & "1" & vbCr)
 		Assert.True(Esperar(Function() Tela(0).StartsWith("Aguardando Peso...") And Serial(0) = Chr(5)))
@@ -182,7 +182,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job7_CorrigirEVoltar()
+	Public Sub CorrigirEVoltar()
 		Dim LinhaVazia As String = Space(40) & vbLf
 		Abrir()
 		Teclar(0, "1234" & "12" & vbCr & "25" & vbCr & "3")
@@ -212,7 +212,7 @@ Public Class TerminaisTestes
 	End Sub
 
 	<Fact>
-	Public Sub Job8_CadaTerminalGuardaSuaComanda()
+	Public Sub CadaTerminalGuardaSuaComanda()
 		Abrir()
 		Teclar(0, "12")
 		Teclar(1, "1234" & "77" & vbCr)
